@@ -112,7 +112,7 @@ Module General
         Return ShowErrorMessage(msg)
     End Function
     Function ShowErrorMessage(ByVal texto As String, Optional ByVal titulo As String = "Error", Optional ByVal botones As Integer = 0, Optional ByVal icono As Integer = 16) As Integer
-        Dim r As DialogResult = MessageBox.Show(texto, titulo, botones, icono)
+        Dim r As DialogResult = MessageBox.Show(texto, titulo, CType(botones, MessageBoxButtons), CType(icono, MessageBoxIcon))
         Return r
     End Function
     Function ShowMsg(ByVal text As String, Optional ByRef frm As Form = Nothing) As Integer
@@ -121,11 +121,11 @@ Module General
         Return r
     End Function
     Function ShowMsg(ByVal texto As String, ByVal titulo As String, ByVal botones As Integer) As Integer
-        Dim r As DialogResult = MessageBox.Show(texto, titulo, botones)
+        Dim r As DialogResult = MessageBox.Show(texto, titulo, CType(botones, MessageBoxButtons))
         Return r
     End Function
     Function ShowMsg(ByVal texto As String, ByVal titulo As String, ByVal botones As Integer, ByVal icono As Integer) As Integer
-        Dim r As DialogResult = MessageBox.Show(texto, titulo, botones, icono)
+        Dim r As DialogResult = MessageBox.Show(texto, titulo, CType(botones, MessageBoxButtons), CType(icono, MessageBoxIcon))
         Return r
     End Function
     Function desSerializarXml(ByVal ruta As String, ByVal tipo As System.Type) As Object
