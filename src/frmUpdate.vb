@@ -181,7 +181,7 @@ Public Class frmUpdate
             If nomFile <> Application.ExecutablePath Then
 
                 If Not empresaChecked Then chkEmpresa()
-                Dim archivo As String = nomFile.Substring(nomFile.LastIndexOf("\") + 1).ToString.ToLower
+                Dim archivo As String = nomFile.Substring(nomFile.LastIndexOfAny("\/".ToCharArray) + 1).ToString.ToLower
                 Dim nf As Integer = Array.IndexOf(vArchivo_nom, archivo)
 
                 If nf >= 0 Then
@@ -291,7 +291,7 @@ Public Class frmUpdate
             ShowMsg("No fue posible descargar el archivo " & nomFile & "." & cgCrLf & cgCrLf & cgCrLf & sErr)
         Else
 
-            If nomFile = Application.ExecutablePath Then nomFile &= ".dtf"
+            If nomFile.Replace("\"c, "/"c) = Application.ExecutablePath.Replace("\"c, "/"c) Then nomFile &= ".dtf"
 
             If File.Exists(nomFile) Then File.Copy(nomFile, nomFile & ".bak", True)
 
@@ -337,7 +337,7 @@ Public Class frmUpdate
                     If d <> String.Empty Then
                         ruta &= d & "\"
                         If Not d.EndsWith(":") Then
-                            If Not Directory.Exists(ruta) Then Directory.CreateDirectory(ruta)
+                            If Not Directory.Exists(ruta) Then Directory.CreateDirectory(ruta.Replace("\"c, Path.DirectorySeparatorChar))
                         End If
                     End If
                 Next
