@@ -8,6 +8,6 @@ dir=${FENVANEX_DIR:-$salida}
 [ "$dir" = "$salida" ] || cp -u "$salida"/*.exe "$salida"/*.dll "$salida"/*.config "$dir"/
 mono "$raiz/stubs/Servidores/bin/Debug/net48/Servidores.exe" &
 stubs=$!
-trap 'kill $stubs' EXIT
+trap 'kill $stubs; wait $stubs 2>/dev/null' EXIT
 sleep 1
 cd "$dir" && MONO_IOMAP=all http_proxy=http://127.0.0.1:8980/ mono fenvaNex.exe "$@"
