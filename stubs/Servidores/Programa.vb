@@ -10,6 +10,18 @@ Public Module Programa
         Dim sql As New ServidorSql(PuertoSql, Path.Combine(carpeta, "fenva.sql"), "fenva", "Clave.2026")
     End Sub
 
+    ''' <summary>Hands each connection to 127.0.0.1:puerto to atender, on the thread pool.</summary>
+    Public Sub Escuchar(ByVal puerto As Integer, ByVal atender As WaitCallback)
+        Dim oyente As New TcpListener(IPAddress.Loopback, puerto)
+        oyente.Start()
+        Dim hilo As New Thread(Sub()
+                                   Do
+                                       ThreadPool.QueueUserWorkItem(atender, oyente.AcceptTcpClient())
+                                   Loop
+                               End Sub) With {.IsBackground = True}
+        hilo.Start()
+    End Sub
+
     Sub Main()
         Iniciar()
         Console.WriteLine("Servidores de prueba en 127.0.0.1:" & PuertoHttp & " (HTTP) y 127.0.0.1:" & PuertoSql & " (TDS)")

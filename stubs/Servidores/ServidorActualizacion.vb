@@ -4,20 +4,10 @@
 ' file (GET and HEAD); anything else is 404.
 Public Class ServidorActualizacion
     Private ReadOnly datos As String
-    Private ReadOnly oyente As TcpListener
 
     Public Sub New(ByVal puerto As Integer, ByVal datos As String)
         Me.datos = datos
-        oyente = New TcpListener(IPAddress.Loopback, puerto)
-        oyente.Start()
-        Dim hilo As New Thread(AddressOf Atender) With {.IsBackground = True}
-        hilo.Start()
-    End Sub
-
-    Private Sub Atender()
-        Do
-            ThreadPool.QueueUserWorkItem(AddressOf Responder, oyente.AcceptTcpClient())
-        Loop
+        Escuchar(puerto, AddressOf Responder)
     End Sub
 
     Private Sub Responder(ByVal estado As Object)

@@ -8,7 +8,6 @@ Public Class ServidorSql
     Private ReadOnly usuario As String
     Private ReadOnly clave As String
     Private ReadOnly db As SqliteConnection
-    Private ReadOnly oyente As TcpListener
     Private ultimaTransaccion As Long = 0
 
     Public Sub New(ByVal puerto As Integer, ByVal archivoSql As String, ByVal usuario As String, ByVal clave As String)
@@ -19,16 +18,7 @@ Public Class ServidorSql
         Using cmd As New SqliteCommand(File.ReadAllText(archivoSql), db)
             cmd.ExecuteNonQuery()
         End Using
-        oyente = New TcpListener(IPAddress.Loopback, puerto)
-        oyente.Start()
-        Dim hilo As New Thread(AddressOf Atender) With {.IsBackground = True}
-        hilo.Start()
-    End Sub
-
-    Private Sub Atender()
-        Do
-            ThreadPool.QueueUserWorkItem(AddressOf Sesion, oyente.AcceptTcpClient())
-        Loop
+        Escuchar(puerto, AddressOf Sesion)
     End Sub
 
     Private Sub Sesion(ByVal estado As Object)
