@@ -39,8 +39,6 @@ Public Class ServidorSql
                         Lote(Encoding.Unicode.GetString(datos, inicio, datos.Length - inicio), w)
                     Case 14 ' transaction manager request, after ALL_HEADERS
                         Transaccion(BitConverter.ToUInt16(datos, BitConverter.ToInt32(datos, 0)), w)
-                    Case Else ' attention
-                        Done(w, &H20, 0)
                 End Select
                 Enviar(red, respuesta.ToArray())
                 datos = If(seguir, Leer(red, tipo), Nothing)
