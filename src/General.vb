@@ -133,10 +133,11 @@ Module General
         If File.Exists(ruta) Then
             Dim x As New XmlSerializer(tipo)
             Try
-                Dim archivo As New FileStream(ruta, FileMode.Open, FileAccess.Read)
-                Dim temp As Object = x.Deserialize(archivo)
-                archivo.Close()
-                r = temp
+                Using archivo As New FileStream(ruta, FileMode.Open, FileAccess.Read)
+                    Dim temp As Object = x.Deserialize(archivo)
+                    archivo.Close()
+                    r = temp
+                End Using
             Catch ex As System.Xml.XmlException
                 ShowMsg("Error en el Archivo XML" & System.Environment.NewLine & ex.ToString)
                 File.Delete(ruta)
@@ -165,10 +166,9 @@ Module General
     End Function
 
     Public Function MD5Hash(ByVal nomFile As String) As String
-        Dim txt As String = IO.File.ReadAllText(nomFile)
+        Dim inputBytes() As Byte = IO.File.ReadAllBytes(nomFile)
 
         Dim md5Prov As MD5 = MD5.Create()
-        Dim inputBytes() As Byte = System.Text.Encoding.ASCII.GetBytes(txt)
         Dim hash() As Byte = md5Prov.ComputeHash(inputBytes)
 
         Dim sb As New StringBuilder()
@@ -286,7 +286,7 @@ Public Class cgSesion
         If esLoginConected Then
             _reconecciones += 1
             Try
-                General.abreConexion()
+                If Not General.abreConexion() Then Throw New Exception("No hay conexión con el Servidor")
                 General.dbRemote.nomUser = General.dbRemote.nomUser
             Catch ex As Exception
                 Dim msg As String = "ERROR al reconectar:" & ex.Message

@@ -84,7 +84,8 @@ Public Class frmUpdate
 
                         End While
 
-                        Dim AppArgs As String = args(3)
+                        Dim AppArgs As String = ""
+                        If args.Length > 3 Then AppArgs = args(3)
                         Process.Start(dirPath & "\" & nomEje, AppArgs)
                         AppExit()
 
@@ -107,6 +108,7 @@ Public Class frmUpdate
                     Case "/c" ' Copia de una ruta hacia otra  si: /c c:\temp\run.exe d:\temp\
                         Dim dirOrig As String = args(2)
                         Dim dirDest As String = args(3)
+                        If dirDest.EndsWith("\") Then dirDest &= dirOrig.Substring(dirOrig.LastIndexOfAny("\/".ToCharArray) + 1)
 
                         crearDirectorio(dirDest)
 
@@ -425,7 +427,7 @@ Public Class frmUpdate
         End Try
         esDataAdapterFilling -= 1
 
-        da.SelectCommand.Transaction = Nothing
+        If da IsNot Nothing Then da.SelectCommand.Transaction = Nothing
         miLog.registro(row, Date.Now.Subtract(tt).TotalMilliseconds, ret)
         Cursor.Current = Cur
         Return ret

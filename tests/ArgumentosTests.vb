@@ -22,6 +22,10 @@ Public Class ArgumentosTests
         Ejecutar(carpeta, "/r", "reportes.sh", "mensual")
         Assert.Equal("reportes mensual", Esperar(Path.Combine(carpeta, "reportes.log")))
         Assert.False(File.Exists(Path.Combine(carpeta, "reportes.sh.dtf")))
+
+        File.Delete(Path.Combine(carpeta, "reportes.log"))
+        Ejecutar(carpeta, "/r", "reportes.sh")
+        Assert.Equal("reportes", Esperar(Path.Combine(carpeta, "reportes.log")))
     End Sub
 
     <Fact>
@@ -39,6 +43,9 @@ Public Class ArgumentosTests
         File.WriteAllText(Path.Combine(carpeta, "origen.txt"), "copia")
         Ejecutar(carpeta, "/c", "origen.txt", "nueva\sub\destino.txt")
         Assert.Equal("copia", File.ReadAllText(Path.Combine(carpeta, "nueva", "sub", "destino.txt")))
+
+        Ejecutar(carpeta, "/c", "origen.txt", "otra\")
+        Assert.Equal("copia", File.ReadAllText(Path.Combine(carpeta, "otra", "origen.txt")))
     End Sub
 
     <Fact>

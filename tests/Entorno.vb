@@ -34,7 +34,7 @@ Module Entorno
                                        "System.Buffers.dll", "System.Numerics.Vectors.dll", "System.Runtime.CompilerServices.Unsafe.dll"}
             File.Copy(Path.Combine(salida, archivo), Path.Combine(carpeta, archivo), True)
         Next
-        Dim info As New ProcessStartInfo("mono", "fenvaNex.exe " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {
+        Dim info As New ProcessStartInfo("mono", "fenvaNex.exe " & String.Join(" ", args.Select(Function(a) """" & a.Replace("\", "\\") & """"))) With {
             .UseShellExecute = False, .WorkingDirectory = carpeta}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         info.EnvironmentVariables("HOME") = carpeta
