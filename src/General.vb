@@ -135,7 +135,6 @@ Module General
             Try
                 Using archivo As New FileStream(ruta, FileMode.Open, FileAccess.Read)
                     Dim temp As Object = x.Deserialize(archivo)
-                    archivo.Close()
                     r = temp
                 End Using
             Catch ex As System.Xml.XmlException
