@@ -57,7 +57,7 @@ Public Class frmUpdate
                 Select Case arg2
                     Case "u:"
                         Dim ret As Integer = 0
-                        While Not uvtFile(arg3 & ".dtf")
+                        While Not aplicarDtf(arg3 & ".dtf")
                             My.Application.DoEvents()
                             Thread.Sleep(200)
                             ret = ret + 1
@@ -72,7 +72,7 @@ Public Class frmUpdate
                     Case "/r"
                         Dim ret As Integer = 0
                         Dim nomEje As String = args(2)
-                        While Not uvtFile(nomEje & ".dtf")
+                        While Not aplicarDtf(nomEje & ".dtf")
                             My.Application.DoEvents()
                             Thread.Sleep(200)
                             ret = ret + 1
@@ -123,8 +123,8 @@ Public Class frmUpdate
 
             chkEmpresa()
 
-            For Each utvFile_ As String In Directory.GetFiles(dirPath, "*.dtf")
-                uvtFile(utvFile_)
+            For Each archivoDtf As String In Directory.GetFiles(dirPath, "*.dtf")
+                aplicarDtf(archivoDtf)
             Next
 
 
@@ -176,9 +176,9 @@ Public Class frmUpdate
     End Sub
 
 
-    Function uvtFile(ByVal utvFile As String) As Boolean
-        If File.Exists(utvFile) Then
-            Dim nomFile As String = utvFile.Substring(0, utvFile.Length - 4)
+    Function aplicarDtf(ByVal archivoDtf As String) As Boolean
+        If File.Exists(archivoDtf) Then
+            Dim nomFile As String = archivoDtf.Substring(0, archivoDtf.Length - 4)
 
             If nomFile <> Application.ExecutablePath Then
 
@@ -187,17 +187,17 @@ Public Class frmUpdate
                 Dim nf As Integer = Array.IndexOf(vArchivo_nom, archivo)
 
                 If nf >= 0 Then
-                    Dim fileSize As Long = My.Computer.FileSystem.GetFileInfo(utvFile).Length
+                    Dim fileSize As Long = My.Computer.FileSystem.GetFileInfo(archivoDtf).Length
                     If vArchivo_len(nf) <> fileSize.ToString Then
 
-                        File.Delete(utvFile)
+                        File.Delete(archivoDtf)
                         Return False
                     End If
 
                     Try
                         If File.Exists(nomFile) Then File.Copy(nomFile, nomFile & ".bak", True)
-                        File.Copy(utvFile, nomFile, True)
-                        File.Delete(utvFile)
+                        File.Copy(archivoDtf, nomFile, True)
+                        File.Delete(archivoDtf)
                     Catch ex As Exception
                         Return False
                     End Try

@@ -9,7 +9,7 @@ Public Class frmUpdateTests
         File.WriteAllText(Path.Combine(carpeta, "otro.txt.dtf"), "no listado")
         Using f As New FormaCargada
             For Each dtf As String In Directory.GetFiles(carpeta, "*.dtf")
-                f.uvtFile(dtf)
+                f.aplicarDtf(dtf)
             Next
         End Using
         Assert.Equal(File.ReadAllText(Servido("ayuda.txt")), File.ReadAllText(ayuda))
