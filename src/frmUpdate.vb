@@ -51,13 +51,13 @@ Public Class frmUpdate
             Dim args() As String = System.Environment.GetCommandLineArgs
             If args.Length > 1 Then
                 Dim arg As String = args(1)
-                Dim arg2 As String = arg.Substring(0, 2).ToLower
-                Dim arg3 As String = arg.Substring(2)
+                Dim opcion As String = arg.Substring(0, 2).ToLower
+                Dim nomApp As String = arg.Substring(2)
 
-                Select Case arg2
+                Select Case opcion
                     Case "u:"
                         Dim ret As Integer = 0
-                        While Not aplicarDtf(arg3 & ".dtf")
+                        While Not aplicarDtf(nomApp & ".dtf")
                             My.Application.DoEvents()
                             Thread.Sleep(200)
                             ret = ret + 1
@@ -67,7 +67,7 @@ Public Class frmUpdate
                             End If
                         End While
 
-                        Process.Start(dirPath & "\" & arg3)
+                        Process.Start(dirPath & "\" & nomApp)
                         AppExit()
                     Case "/r"
                         Dim ret As Integer = 0
