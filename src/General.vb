@@ -134,8 +134,7 @@ Module General
             Dim x As New XmlSerializer(tipo)
             Try
                 Using archivo As New FileStream(ruta, FileMode.Open, FileAccess.Read)
-                    Dim temp As Object = x.Deserialize(archivo)
-                    r = temp
+                    r = x.Deserialize(archivo)
                 End Using
             Catch ex As System.Xml.XmlException
                 ShowMsg("Error en el Archivo XML" & System.Environment.NewLine & ex.ToString)

@@ -183,7 +183,7 @@ Public Class frmUpdate
             If nomFile <> Application.ExecutablePath Then
 
                 If Not empresaChecked Then chkEmpresa()
-                Dim archivo As String = nomFile.Substring(nomFile.LastIndexOfAny("\/".ToCharArray) + 1).ToString.ToLower
+                Dim archivo As String = nomFile.Substring(nomFile.LastIndexOfAny("\/".ToCharArray) + 1).ToLower
                 Dim nf As Integer = Array.IndexOf(vArchivo_nom, archivo)
 
                 If nf >= 0 Then
@@ -367,9 +367,9 @@ Public Class frmUpdate
 
     Function N2S(ByVal n As Long) As String
         If n < 1000 Then Return n.ToString & "B"
-        If n < 1000000 Then Return (CDbl(n) / 1000).ToString("N2") & "KB"
-        If n < 1000000000 Then Return (CDbl(n) / 1000000).ToString("N2") & "MB"
-        Return (CDbl(n) / 1000000000).ToString("N2") & "GB"
+        If n < 1000000 Then Return (n / 1000).ToString("N2") & "KB"
+        If n < 1000000000 Then Return (n / 1000000).ToString("N2") & "MB"
+        Return (n / 1000000000).ToString("N2") & "GB"
     End Function
 
     Protected Overrides Sub OnClosing(ByVal e As CancelEventArgs)
