@@ -16,7 +16,7 @@ Module General
     Public sqlLikeCaracter As String = "_"
     Public sqlLikeMultiple As String = "%"
 
-    Public ch13 As Char = Convert.ToChar(13)
+    Public ch13 As Char = ControlChars.Cr
     Public cgCrLf As String = System.Environment.NewLine
 
     Friend Function Decrypt(ByVal tb As String, ByVal variador As Integer) As String
@@ -111,7 +111,7 @@ Module General
         End If
         Return ShowErrorMessage(msg)
     End Function
-    Function ShowErrorMessage(ByVal texto As String, Optional ByVal titulo As String = "Error", Optional ByVal botones As Integer = 0, Optional ByVal icono As Integer = 16) As Integer
+    Function ShowErrorMessage(ByVal texto As String, Optional ByVal titulo As String = "Error", Optional ByVal botones As Integer = MessageBoxButtons.OK, Optional ByVal icono As Integer = MessageBoxIcon.Error) As Integer
         Dim r As DialogResult = MessageBox.Show(texto, titulo, CType(botones, MessageBoxButtons), CType(icono, MessageBoxIcon))
         Return r
     End Function
