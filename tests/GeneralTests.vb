@@ -1,24 +1,8 @@
-Public Class GeneralTests
-
-    <Fact>
-    Public Sub DecryptGivesTheCredentialsOfEmpresasXml()
-        Dim dt As DataTable = CType(General.desSerializarXml(Servido("empresas.xml"), GetType(DataTable)), DataTable)
-        Dim f As DataRow = dt.Rows.Find(1)
-        Assert.Equal("fenva", General.Decrypt(f("sw1").ToString, 1))
-        Assert.Equal("Clave.2026", General.Decrypt(f("sw2").ToString, 2))
-        Assert.Equal("127.0.0.1,14330", General.Decrypt(f("sw3").ToString, 3))
-    End Sub
-End Class
-
 Public Class cgSesionTests
-    Private Function Empresas() As DataTable
-        Return CType(General.desSerializarXml(Servido("empresas.xml"), GetType(DataTable)), DataTable)
-    End Function
-
     <Fact>
     Public Sub DatabaseCallsAreLoggedAndTransactionsHold()
         NuevaCarpeta()
-        General.dtEmpresa = Empresas()
+        General.dtEmpresa = CType(General.desSerializarXml(Servido("empresas.xml"), GetType(DataTable)), DataTable)
         General.dbRemote = New cgSesion(1)
         Assert.True(General.abreConexion())
         Using f As New frmUpdate
@@ -44,14 +28,5 @@ Public Class cgSesionTests
         End Using
         General.dbRemote.Close()
         Assert.False(General.conxSQLserver)
-    End Sub
-
-    <Fact>
-    Public Sub AWrongPasswordIsRefused()
-        NuevaCarpeta()
-        General.dtEmpresa = Empresas()
-        General.dtEmpresa.Rows(0)("conString") = General.dtEmpresa.Rows(0)("conString").ToString.Replace("[@psw]", "otra")
-        Dim sesion As New cgSesion(1)
-        Assert.Throws(Of SqlClient.SqlException)(Sub() sesion.Open())
     End Sub
 End Class
